@@ -131,10 +131,10 @@ L1:
     End Property
     Public Property dd() As Integer
         Get
-            Return Day(m_date)
+            Return Microsoft.VisualBasic.Day(m_date)
         End Get
         Set(ByVal value As Integer)
-            m_date = DateAdd(DateInterval.Day, value - Day(m_date), m_date)
+            m_date = DateAdd(DateInterval.Day, value - Microsoft.VisualBasic.Day(m_date), m_date)
         End Set
     End Property
     Public Property yyyy() As Integer

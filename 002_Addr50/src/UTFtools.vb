@@ -7,8 +7,37 @@ Module UTFtools
 
     End Function
 
+    ''' <summary>
+    ''' UT_ASCII when every char is below 128, UT_UTF16 when any is above 255; otherwise UT_UTF8 when
+    ''' the chars 128-255 form valid UTF-8 sequences, else UT_UTF16CP (text in the code page).
+    ''' </summary>
     Public Function UnicodeType(ByRef src As String, Optional ByRef codepage As Integer = CP_ACP) As Unicode_Type
-
+        Dim highChars As Boolean
+        For Each c As Char In If(src, "")
+            If AscW(c) > 255 Then Return Unicode_Type.UT_UTF16
+            If AscW(c) > 127 Then highChars = True
+        Next
+        If Not highChars Then Return Unicode_Type.UT_ASCII
+        Dim i As Integer = 0, follow As Integer
+        Do While i < src.Length
+            Dim b As Integer = AscW(src(i))
+            If b < &H80 Then
+                follow = 0
+            ElseIf b >= &HC2 And b <= &HDF Then
+                follow = 1
+            ElseIf b >= &HE0 And b <= &HEF Then
+                follow = 2
+            ElseIf b >= &HF0 And b <= &HF4 Then
+                follow = 3
+            Else
+                Return Unicode_Type.UT_UTF16CP
+            End If
+            For j As Integer = 1 To follow
+                If i + j >= src.Length OrElse (AscW(src(i + j)) And &HC0) <> &H80 Then Return Unicode_Type.UT_UTF16CP
+            Next
+            i += follow + 1
+        Loop
+        Return Unicode_Type.UT_UTF8
     End Function
 
     ''' <summary>
