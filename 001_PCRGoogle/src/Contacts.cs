@@ -189,6 +189,7 @@ namespace PCRGoogle
                     if (prop.Name == "rollup" && prop.Value == rollupCode)
                     {
                         xmlChanged = true;
+                        xml += GenerateContactXml(contact);
                         break;
                     }
                 }
