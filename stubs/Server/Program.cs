@@ -34,7 +34,8 @@ namespace PCRServerStub
                 Environment.Exit(2);
             }
             dataFile = args[1];
-            data = File.Exists(dataFile) ? JObject.Parse(File.ReadAllText(dataFile)) : new JObject();
+            // Dates stay the strings they are in the file.
+            data = File.Exists(dataFile) ? JObject.Load(new JsonTextReader(new StringReader(File.ReadAllText(dataFile))) { DateParseHandling = DateParseHandling.None }) : new JObject();
             var listener = new HttpListener();
             listener.Prefixes.Add("http://127.0.0.1:" + int.Parse(args[0]) + "/");
             listener.Start();
