@@ -4,8 +4,8 @@ Public Class WebControlConstsTests
         Dim seen As Integer = 0
         For Each flag As eEVENT_PROCESSING In [Enum].GetValues(GetType(eEVENT_PROCESSING))
             Dim bits As Integer = flag
-            Assert.Equal(bits And (bits - 1), 0)
-            Assert.Equal(seen And bits, 0)
+            Assert.Equal(0, bits And (bits - 1))
+            Assert.Equal(0, seen And bits)
             seen = seen Or bits
         Next
         Dim wanted = eEVENT_PROCESSING.eEVENT_NAVIGATED Or eEVENT_PROCESSING.eEVENT_DRAGENTER
