@@ -67,24 +67,22 @@ namespace Google.GData.Calendar
         /// an event. The account stamps Updated with its own clock.</summary>
         public TEntry Insert<TEntry>(Uri feedUri, TEntry entry) where TEntry : AtomEntry
         {
-            Authorized();
+            var account = Authorized();
             string uri = feedUri.AbsoluteUri.TrimEnd('/');
-            return Account.Change(account =>
+            string id = Account.NewId();
+            if (entry is CalendarEntry calendar && uri == OwnCalendars)
             {
-                string id = Account.NewId();
-                if (entry is CalendarEntry calendar && uri == OwnCalendars)
-                {
-                    account.Calendars.Add(calendar);
-                    account.Events[id] = new List<EventEntry>();
-                }
-                else if (entry is EventEntry evnt)
-                    Events(account, uri).Add(evnt);
-                else
-                    throw new GDataRequestException("Cannot insert into " + uri);
-                entry.Id = new AtomId { AbsoluteUri = uri + "/" + id };
-                entry.Updated = entry.Published = DateTime.Now;
-                return entry;
-            });
+                account.Calendars.Add(calendar);
+                account.Events[id] = new List<EventEntry>();
+            }
+            else if (entry is EventEntry evnt)
+                Events(account, uri).Add(evnt);
+            else
+                throw new GDataRequestException("Cannot insert into " + uri);
+            entry.Id = new AtomId { AbsoluteUri = uri + "/" + id };
+            entry.Updated = entry.Published = DateTime.Now;
+            account.Save();
+            return entry;
         }
 
         /// <summary>The calendar's events that start at or after StartTime.</summary>
@@ -103,16 +101,14 @@ namespace Google.GData.Calendar
 
         public EventEntry Update(EventEntry entry)
         {
-            Authorized();
-            return Account.Change(account =>
-            {
-                var events = account.Events.Values.FirstOrDefault(list => list.Any(e => e.Id.AbsoluteUri == entry.Id?.AbsoluteUri));
-                if (events == null)
-                    throw new GDataRequestException("No such entry: " + entry.Id?.AbsoluteUri);
-                events[events.FindIndex(e => e.Id.AbsoluteUri == entry.Id.AbsoluteUri)] = entry;
-                entry.Updated = DateTime.Now;
-                return entry;
-            });
+            var account = Authorized();
+            var events = account.Events.Values.FirstOrDefault(list => list.Any(e => e.Id.AbsoluteUri == entry.Id?.AbsoluteUri));
+            if (events == null)
+                throw new GDataRequestException("No such entry: " + entry.Id?.AbsoluteUri);
+            events[events.FindIndex(e => e.Id.AbsoluteUri == entry.Id.AbsoluteUri)] = entry;
+            entry.Updated = DateTime.Now;
+            account.Save();
+            return entry;
         }
     }
 }

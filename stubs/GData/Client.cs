@@ -67,7 +67,9 @@ namespace Google.GData.Client
             if (string.IsNullOrEmpty(onetimeUseToken))
                 throw new GDataRequestException("Token invalid");
             string session = Guid.NewGuid().ToString("N");
-            Account.Change(a => a.Tokens.Add(session));
+            var account = Account.Load();
+            account.Tokens.Add(session);
+            account.Save();
             return session;
         }
     }
@@ -118,17 +120,9 @@ namespace Google.GData.Client
             return account;
         }
 
-        public static T Change<T>(Func<Account, T> change)
+        public void Save()
         {
-            var account = Load();
-            T result = change(account);
-            File.WriteAllText(FilePath, JsonConvert.SerializeObject(account, Json));
-            return result;
-        }
-
-        public static void Change(Action<Account> change)
-        {
-            Change(a => { change(a); return 0; });
+            File.WriteAllText(FilePath, JsonConvert.SerializeObject(this, Json));
         }
 
         /// <summary>Refuses a request whose token was not issued.</summary>

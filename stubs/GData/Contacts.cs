@@ -48,26 +48,24 @@ namespace Google.Contacts
         /// the new entry its id and, for a contact, stamps Updated with its own clock.</summary>
         public T Insert<T>(Uri feedUri, T entry) where T : class
         {
-            Authorized();
+            var account = Authorized();
             string uri = feedUri.AbsoluteUri;
-            return Account.Change(account =>
+            string id = Account.NewId();
+            if (entry is Group group && uri == GroupsFeed)
             {
-                string id = Account.NewId();
-                if (entry is Group group && uri == GroupsFeed)
-                {
-                    group.Id = Account.Feeds + "m8/feeds/groups/default/base/" + id;
-                    account.Groups.Add(group);
-                }
-                else if (entry is Contact contact && uri == ContactsQuery.CreateContactsUri("default"))
-                {
-                    contact.Id = Account.Feeds + "m8/feeds/contacts/default/base/" + id;
-                    contact.Updated = DateTime.Now;
-                    account.Contacts.Add(contact);
-                }
-                else
-                    throw new GDataRequestException("Cannot insert into " + uri);
-                return entry;
-            });
+                group.Id = Account.Feeds + "m8/feeds/groups/default/base/" + id;
+                account.Groups.Add(group);
+            }
+            else if (entry is Contact contact && uri == ContactsQuery.CreateContactsUri("default"))
+            {
+                contact.Id = Account.Feeds + "m8/feeds/contacts/default/base/" + id;
+                contact.Updated = DateTime.Now;
+                account.Contacts.Add(contact);
+            }
+            else
+                throw new GDataRequestException("Cannot insert into " + uri);
+            account.Save();
+            return entry;
         }
 
         public T Retrieve<T>(Uri entryUri) where T : Contact
@@ -80,16 +78,14 @@ namespace Google.Contacts
 
         public Contact Update(Contact contact)
         {
-            Authorized();
-            return Account.Change(account =>
-            {
-                int index = account.Contacts.FindIndex(c => c.Id == contact.Id);
-                if (index < 0)
-                    throw new GDataRequestException("No such contact: " + contact.Id);
-                contact.Updated = DateTime.Now;
-                account.Contacts[index] = contact;
-                return contact;
-            });
+            var account = Authorized();
+            int index = account.Contacts.FindIndex(c => c.Id == contact.Id);
+            if (index < 0)
+                throw new GDataRequestException("No such contact: " + contact.Id);
+            contact.Updated = DateTime.Now;
+            account.Contacts[index] = contact;
+            account.Save();
+            return contact;
         }
 
         /// <summary>The contacts in query.Group (all when it is empty), updated at or after
