@@ -105,7 +105,7 @@ Module Registry
                 ' A DWORD is stored low byte first, so walking from the last byte to the first
                 ' puts the most significant byte first in the hex text.
                 For i = Len(tmpVal) To 1 Step -1
-                    KeyVal = KeyVal & Hex(Asc(Mid(tmpVal, i, 1)))
+                    KeyVal = KeyVal & Right("0" & Hex(Asc(Mid(tmpVal, i, 1))), 2)
                     '* Build value char by char.
                 Next i
                 ' The &h prefix makes the text read as a hex number, so "&h2A" comes back as "42".

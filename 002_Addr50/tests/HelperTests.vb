@@ -17,6 +17,15 @@ Public Class HelperTests
         val = ""
         Assert.True(GetKeyValue(HKEY_CURRENT_USER, Root, "Count", val))
         Assert.Equal("42", val)
+        For Each n In {1000, 1280}
+            Assert.True(SetKeyValueLong(HKEY_CURRENT_USER, Root, "Count", n))
+            val = ""
+            Assert.True(GetKeyValue(HKEY_CURRENT_USER, Root, "Count", val))
+            Assert.Equal(CStr(n), val)
+        Next
+        Assert.True(SetKeyValue(HKEY_CURRENT_USER, Root, "Dessert", "Crème brûlée"))
+        Assert.True(GetKeyValue(HKEY_CURRENT_USER, Root, "Dessert", val))
+        Assert.Equal("Crème brûlée", val)
         Assert.True(DeleteKeyValue(HKEY_CURRENT_USER, Root, "Name"))
         Assert.False(GetKeyValue(HKEY_CURRENT_USER, Root, "Name", val))
         Assert.Null(val)

@@ -1,7 +1,9 @@
 /* Stand-in for the ANSI registry entry points of advapi32.dll that 002_Addr50's Registry.vb
    declares, which can't be had off Windows. Keys are folders and values are files (a 4-byte type,
    then the data) under the folder that ADVAPI32_ROOT names ($HOME/.advapi32 when unset). Names
-   are matched without regard to case, as in the Windows registry. */
+   are matched without regard to case, as in the Windows registry. Mono hands an ANSI string over as
+   UTF-8, so strings are stored as the Windows-1252 bytes of their chars and every byte read back
+   reaches the caller as the UTF-8 of its Windows-1252 char, the one whose Asc is that byte. */
 #include <dirent.h>
 #include <limits.h>
 #include <stdio.h>
@@ -11,6 +13,8 @@
 #include <sys/stat.h>
 #include <unistd.h>
 
+#define REG_SZ 1
+#define REG_EXPAND_SZ 2
 #define ERROR_SUCCESS 0
 #define ERROR_FILE_NOT_FOUND 2
 #define ERROR_ACCESS_DENIED 5
@@ -20,6 +24,47 @@
 #define MAX_HANDLES 256
 
 static char *handles[MAX_HANDLES];
+
+/* The chars of the bytes 0x80-0x9F in Windows-1252; every other byte is the char of its own number. */
+static const unsigned short cp1252[32] = {
+    0x20AC, 0x0081, 0x201A, 0x0192, 0x201E, 0x2026, 0x2020, 0x2021, 0x02C6, 0x2030, 0x0160, 0x2039, 0x0152, 0x008D, 0x017D, 0x008F,
+    0x0090, 0x2018, 0x2019, 0x201C, 0x201D, 0x2022, 0x2013, 0x2014, 0x02DC, 0x2122, 0x0161, 0x203A, 0x0153, 0x009D, 0x017E, 0x0178};
+
+/* Writes the UTF-8 of byte b's Windows-1252 char to out and gives its length. */
+static int ansi_to_utf8(unsigned char b, char *out)
+{
+    unsigned int c = b >= 0x80 && b < 0xA0 ? cp1252[b - 0x80] : b;
+    if (c < 0x80) {
+        out[0] = (char)c;
+        return 1;
+    }
+    if (c < 0x800) {
+        out[0] = (char)(0xC0 | c >> 6);
+        out[1] = (char)(0x80 | (c & 0x3F));
+        return 2;
+    }
+    out[0] = (char)(0xE0 | c >> 12);
+    out[1] = (char)(0x80 | (c >> 6 & 0x3F));
+    out[2] = (char)(0x80 | (c & 0x3F));
+    return 3;
+}
+
+/* Reads one UTF-8 char at *p, moving past it, and gives its Windows-1252 byte ('?' where there is none). */
+static unsigned char utf8_to_ansi(const unsigned char **p)
+{
+    unsigned int c = *(*p)++;
+    int more = c >= 0xF0 ? 3 : c >= 0xE0 ? 2 : c >= 0xC0 ? 1 : 0, i;
+    if (more)
+        c &= 0x3F >> more;
+    for (; more > 0 && (**p & 0xC0) == 0x80; more--)
+        c = c << 6 | (*(*p)++ & 0x3F);
+    if (c < 0x80 || (c >= 0xA0 && c < 0x100))
+        return (unsigned char)c;
+    for (i = 0; i < 32; i++)
+        if (cp1252[i] == c)
+            return (unsigned char)(0x80 + i);
+    return '?';
+}
 
 /* The folder of a predefined root or of an open handle; NULL for an unknown handle. */
 static const char *key_path(int hKey, char *buf)
@@ -151,27 +196,47 @@ int RegCloseKey(int hKey)
     return (unsigned int)hKey >= 0x80000000u && (unsigned int)hKey <= 0x80000002u ? ERROR_SUCCESS : ERROR_INVALID_HANDLE;
 }
 
-int RegSetValueExA(int hKey, const char *lpValueName, int Reserved, int dwType, const void *lpData, int cbData)
+int RegSetValueExA(int hKey, const char *lpValueName, int Reserved, int dwType, void *lpData, int cbData)
 {
     char path[PATH_MAX];
+    unsigned char *ansi = NULL, *text = lpData;
+    const unsigned char *p = text;
     FILE *f;
-    int rc = value_path(hKey, lpValueName, path);
+    int i, rc = value_path(hKey, lpValueName, path);
     if (rc != ERROR_SUCCESS)
         return rc;
-    if ((f = fopen(path, "wb")) == NULL)
+    if ((dwType == REG_SZ || dwType == REG_EXPAND_SZ) && cbData > 0) {
+        /* cbData counts UTF-16 chars; a UTF-8 char of four bytes is two of them, each a '?'. */
+        ansi = malloc(cbData);
+        for (i = 0; i < cbData; i++) {
+            if (*p >= 0xF0 && i + 1 < cbData)
+                ansi[i++] = '?';
+            ansi[i] = utf8_to_ansi(&p);
+        }
+        /* Mono reads the string back from the first cbData bytes: a char cut there is blanked. */
+        for (i = cbData; i > 0 && (text[i] & 0xC0) == 0x80; i--)
+            ;
+        memset(text + i, 0, cbData - i);
+        lpData = ansi;
+    }
+    if ((f = fopen(path, "wb")) == NULL) {
+        free(ansi);
         return ERROR_ACCESS_DENIED;
+    }
     fwrite(&dwType, 4, 1, f);
     if (cbData > 0)
         fwrite(lpData, 1, cbData, f);
     fclose(f);
+    free(ansi);
     return ERROR_SUCCESS;
 }
 
 int RegQueryValueExA(int hKey, const char *lpValueName, int lpReserved, int *lpType, char *lpData, int *lpcbData)
 {
-    char path[PATH_MAX];
+    char path[PATH_MAX], utf8[3];
+    unsigned char *stored;
     FILE *f;
-    int type = 0, size, rc = value_path(hKey, lpValueName, path);
+    int type = 0, size, written = 0, i, len, rc = value_path(hKey, lpValueName, path);
     if (rc != ERROR_SUCCESS)
         return rc;
     if ((f = fopen(path, "rb")) == NULL)
@@ -183,10 +248,22 @@ int RegQueryValueExA(int hKey, const char *lpValueName, int lpReserved, int *lpT
         size = 0;
     if (lpType)
         *lpType = type;
-    if (lpData && lpcbData && *lpcbData < size)
-        rc = ERROR_MORE_DATA;
-    else if (lpData && size > 0 && fread(lpData, 1, size, f) != (size_t)size)
-        rc = ERROR_ACCESS_DENIED;
+    /* The stored bytes go out as UTF-8 within the *lpcbData bytes given; their count comes back. */
+    if (lpData && size > 0) {
+        stored = malloc(size);
+        if (fread(stored, 1, size, f) != (size_t)size)
+            rc = ERROR_ACCESS_DENIED;
+        for (i = 0; rc == ERROR_SUCCESS && i < size; i++) {
+            len = ansi_to_utf8(stored[i], utf8);
+            if (!lpcbData || written + len > *lpcbData)
+                rc = ERROR_MORE_DATA;
+            else {
+                memcpy(lpData + written, utf8, len);
+                written += len;
+            }
+        }
+        free(stored);
+    }
     if (lpcbData)
         *lpcbData = size;
     fclose(f);
