@@ -115,6 +115,8 @@ namespace PCRGoogle.Tests
             Assert.Equal("2", (string)events[1]["pcrId"]);
             Assert.Equal("Made in Google", (string)events[1]["title"]);
             Assert.Equal(made.Id.AbsoluteUri, (string)events[1]["googleId"]);
+            Assert.True(NewCalendar().SyncEvents(link, DateTime.Today, "", "", ""));
+            Assert.Equal(2, Alice["events"].Count());
         }
 
         [Theory]
@@ -165,6 +167,8 @@ namespace PCRGoogle.Tests
             Assert.Equal(made.Id, (string)gail["googleLink"]);
             Assert.Equal("R1", (string)gail["rollup"]);
             Assert.Equal("12", (string)gail["candidateId"]);
+            Assert.True(NewContacts().SyncContacts(group.Id, null, "R1", "R1"));
+            Assert.Single(Alice["candidates"], c => (string)c["firstName"] == "Gail");
         }
 
         [Theory]

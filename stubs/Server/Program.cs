@@ -204,10 +204,10 @@ namespace PCRServerStub
                             record["googleLink"] = (string)c.Element("googleid");
                     break;
                 case "dosyncfromgoogle":
-                    SyncFromGoogle(xml, List(user, "events"), "new_events", "update_events", "pcr_id", "pcrId", ReadEvent);
+                    SyncFromGoogle(xml, List(user, "events"), "new_events", "update_events", "pcr_id", "pcrId", "googleId", ReadEvent);
                     break;
                 case "docontactsyncfromgoogle":
-                    SyncFromGoogle(xml, List(user, "candidates"), "new_contacts", "update_contacts", "candidate_id", "candidateId", (c, record) =>
+                    SyncFromGoogle(xml, List(user, "candidates"), "new_contacts", "update_contacts", "candidate_id", "candidateId", "googleLink", (c, record) =>
                     {
                         record["rollup"] = record["rollup"] ?? rollup;
                         record["googleLink"] = (string)c.Element("google_id");
@@ -227,15 +227,17 @@ namespace PCRServerStub
             return "OK";
         }
 
-        // Each entry under the new list becomes a record with a new id; each under the update list
-        // updates the record its id names.
-        static void SyncFromGoogle(XElement xml, JArray records, string newList, string updateList, string idElement, string idField, Action<XElement, JObject> read)
+        // Each entry under the new list updates the record that already holds its google_id, or else
+        // becomes a record with a new id; each under the update list updates the record its id names.
+        static void SyncFromGoogle(XElement xml, JArray records, string newList, string updateList, string idElement, string idField, string googleField, Action<XElement, JObject> read)
         {
             foreach (var entry in xml.Elements(newList).Elements())
             {
-                var record = new JObject(new JProperty(idField, NewId(records, idField)));
+                string googleId = (string)entry.Element("google_id");
+                var record = records.OfType<JObject>().FirstOrDefault(r => !string.IsNullOrEmpty(googleId) && (string)r[googleField] == googleId);
+                if (record == null)
+                    records.Add(record = new JObject(new JProperty(idField, NewId(records, idField))));
                 read(entry, record);
-                records.Add(record);
             }
             foreach (var entry in xml.Elements(updateList).Elements())
                 foreach (JObject record in records.Where(r => (string)r[idField] == (string)entry.Element(idElement)).ToList())
