@@ -164,10 +164,8 @@ namespace PCRGoogle
                     }
                     else
                     {
-                        // Dictionary.Add throws on a duplicate key. If two Google entries carry
-                        // the same pcrid, the outer catch ends the whole sync before anything is
-                        // sent either way.
-                        GoogleUpdateEvents.Add(pcrid, entry);
+                        // If two Google entries carry the same pcrid, the later one is kept.
+                        GoogleUpdateEvents[pcrid] = entry;
                     }
                 }
 
@@ -212,17 +210,23 @@ namespace PCRGoogle
                 }
 
                 // Each stage runs in its own try, so a failure in one does not stop the next.
-                // SyncEvents returns true whatever happens.
+                // When the push to Google fails, the last-sync time is not recorded, so those
+                // server changes are fetched again, and SyncEvents returns false.
+                bool googleFailed = false;
                 try
                 {
                     SyncEventsToGoogle();
                 }
-                catch { }
+                catch { googleFailed = true; }
                 try
                 {
                     SyncEventsToPCR();
                 }
                 catch { }
+                if (googleFailed)
+                {
+                    return false;
+                }
                 try
                 {
                     UpdateLastEventSync();
@@ -232,7 +236,7 @@ namespace PCRGoogle
                 return true;
             }
             catch(Exception ex) {
-                return true;
+                return false;
             }
         }
 
@@ -276,9 +280,9 @@ namespace PCRGoogle
 
         private void SaveCalendarGroupLink()
         {
-            // Query values are concatenated without URL encoding. syncStartDate uses the current
-            // culture's date format.
-            string url = _gsyncUrl + "?action=savecalendarid&username=" + _username + "&pcr-id=" + _pcrid + "&calId="+ _calendarLink + "&syncStart=" + syncStartDate.ToString();
+            // The username, calendar id and date are URL-encoded; the date is in the invariant
+            // culture's format.
+            string url = _gsyncUrl + "?action=savecalendarid&username=" + Uri.EscapeDataString(_username) + "&pcr-id=" + _pcrid + "&calId="+ Uri.EscapeDataString(_calendarLink) + "&syncStart=" + Uri.EscapeDataString(syncStartDate.ToString(CultureInfo.InvariantCulture));
             var request = (HttpWebRequest)HttpWebRequest.Create(url);
             request.Proxy = null;
             request.Method = "GET";
@@ -311,11 +315,11 @@ namespace PCRGoogle
         {
             string responseString;
             // initial=true asks gsync for the first-run event set. The response is decoded as
-            // ASCII, and its line breaks are stripped before JSON parsing.
-            string url = _gsyncUrl + "?action=retrieveevents&initial=" + initial.ToString() + "&&pcr-id=" + _pcrid + "&username=" + _username;
+            // UTF-8, and its line breaks are stripped before JSON parsing.
+            string url = _gsyncUrl + "?action=retrieveevents&initial=" + initial.ToString() + "&&pcr-id=" + _pcrid + "&username=" + Uri.EscapeDataString(_username);
             WebClient client = new WebClient();
             var data = client.DownloadData(url);
-            responseString = Encoding.ASCII.GetString(data);
+            responseString = Encoding.UTF8.GetString(data);
             responseString = responseString.Replace("\r\n", "");
             PCREvents evnts = Newtonsoft.Json.JsonConvert.DeserializeObject<PCREvents>(responseString);
 
@@ -327,8 +331,7 @@ namespace PCRGoogle
         {
             GetCalendarService();
 
-            // When there are new PCR events, this block returns early, so PCRUpdateEvents are not
-            // pushed on this run.
+            // New PCR events are inserted first, then PCRUpdateEvents are pushed on the same run.
             if (PCRNewEvents.Count > 0)
             {
                 string xml = "<root>";
@@ -360,7 +363,6 @@ namespace PCRGoogle
                     var webresponse = client.UploadValues(url, "POST", parameters);
                     var webresponsestring = System.Text.Encoding.Default.GetString(webresponse);
                 }
-                return true;
             }
 
             if (PCRUpdateEvents.Count > 0)
@@ -485,8 +487,9 @@ namespace PCRGoogle
                         }
 
                         // Participants are always cleared and then rebuilt from the PCR attendees.
-                        // If attendees is null, the event ends up with none. This change alone
-                        // does not set isUpdated, so it is only saved when another field changed.
+                        // If attendees is null, the event ends up with none. A changed list alone
+                        // sets isUpdated.
+                        string oldParticipants = string.Join("\n", existing.Participants.Select(p => p.ValueString + "|" + p.Email + "|" + p.Attendee_Status?.Value));
                         existing.Participants.Clear();
                         if (pcrevent.attendees != null)
                         {
@@ -494,12 +497,14 @@ namespace PCRGoogle
                             for (int i = 0; i < pcrevent.attendees.Count(); i++)
                             {
                                 Who w = new Who();
+                                w.Attendee_Status = new Who.AttendeeStatus();
                                 w.Attendee_Status.Value = pcrevent.attendees[i].status;
                                 w.Email = pcrevent.attendees[i].email;
                                 w.ValueString = pcrevent.attendees[i].name;
                                 existing.Participants.Add(w);
                             }
                         }
+                        isUpdated |= oldParticipants != string.Join("\n", existing.Participants.Select(p => p.ValueString + "|" + p.Email + "|" + p.Attendee_Status?.Value));
 
                         if (isUpdated)
                         {
@@ -555,7 +560,7 @@ namespace PCRGoogle
 
         private bool UpdateLastEventSync()
         {
-            var url = _gsyncUrl + "?action=setlastsync&username=" + _username + "&pcr-id=" + _pcrid + "&contact=false";
+            var url = _gsyncUrl + "?action=setlastsync&username=" + Uri.EscapeDataString(_username) + "&pcr-id=" + _pcrid + "&contact=false";
             var request = (HttpWebRequest)HttpWebRequest.Create(url);
             request.Proxy = null;
             request.Method = "GET";
@@ -678,6 +683,7 @@ namespace PCRGoogle
                 foreach (Attendee listitem in pcrEvent.attendees)
                 {
                     Who w = new Who();
+                    w.Attendee_Status = new Who.AttendeeStatus();
                     w.Attendee_Status.Value = listitem.status;
                     w.Email = listitem.email;
                     w.ValueString = listitem.name;

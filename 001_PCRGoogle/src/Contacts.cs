@@ -97,6 +97,7 @@ namespace PCRGoogle
             if (string.IsNullOrEmpty(groupLink))
             {
                 CreatePCRContactGroup();
+                _pcrGroupId = _pcrGroup.Id;
                 SaveContactGroupLink();
                 groupCreated = true;
             }
@@ -125,9 +126,9 @@ namespace PCRGoogle
                 }
                 else
                 {
-                    // The key is the candidate id from the "pcr" property. Dictionary.Add throws
-                    // if two Google contacts carry the same candidate id.
-                    GoogleUpdateContacts.Add(candidateId, con);
+                    // The key is the candidate id from the "pcr" property. If two Google contacts
+                    // carry the same candidate id, the later one is kept.
+                    GoogleUpdateContacts[candidateId] = con;
                 }
             }
             var PCRContacts = GetAllContactJson(groupCreated, rollupCode);
@@ -373,17 +374,14 @@ namespace PCRGoogle
                     byte[] result2 = client2.UploadValues(savegoogleUrl, "POST", nvc);
                     var responseString = Encoding.Default.GetString(result2);
                 }
-                // After new contacts are inserted, the method returns here, so queued updates wait
-                // for a pass with no new server contacts.
-                return true;
+                // After new contacts are inserted, queued updates are applied in the same pass.
             }
             if (PCRUpdateContacts.Count > 0)
             {
-                // This is set outside the loop, so once one contact matches the rollup it stays
-                // true for every later contact in this pass.
-                bool rollupMatched = false;
                 foreach (Dictionary<string, string> pcrContact in PCRUpdateContacts)
                 {
+                    // This is set for each contact, from its own rollup property.
+                    bool rollupMatched = false;
                     bool homeFound = false, cellFound = false, faxFound = false, workFound = false, contactChanged = false;
                     // googleLink is the contact's Google entry id, and it is fetched again so the
                     // update is applied to Google's current version.
@@ -521,17 +519,26 @@ namespace PCRGoogle
                             contactChanged = true;
                         }
                     }
-                    // Phones are appended, not replaced. An unchanged phone found above is added
-                    // again alongside the original entry.
+                    // Each phone found above replaces Google's phones of the same type; phones of other
+                    // types stay.
+                    foreach (PhoneNumber ph in googleContact.Phonenumbers.Where(p => foundPhones.Any(f => f.Rel == p.Rel)).ToList())
+                    {
+                        googleContact.Phonenumbers.Remove(ph);
+                    }
                     foreach (PhoneNumber ph in foundPhones)
                     {
                         googleContact.Phonenumbers.Add(ph);
                     }
-                    // The email is overwritten only when Google already has one. A contact with no
-                    // email on Google gets none from this step.
+                    // The server's email overwrites Google's first one, or is added when Google has
+                    // none.
                     if (!string.IsNullOrEmpty(pcrContact["email"]) && googleContact.Emails.Count > 0 && pcrContact["email"] != googleContact.Emails[0].Address)
                     {
                         googleContact.Emails[0].Address = pcrContact["email"];
+                        contactChanged = true;
+                    }
+                    else if (!string.IsNullOrEmpty(pcrContact["email"]) && googleContact.Emails.Count == 0)
+                    {
+                        googleContact.Emails.Add(contactFromDict.Emails[0]);
                         contactChanged = true;
                     }
                     // The name is updated only if the server has at least one name part. Both
@@ -559,8 +566,8 @@ namespace PCRGoogle
 
         private bool UpdateLastContactSync(string rollup)
         {
-            // Values go into the query string without URL encoding.
-            string url = _gsyncUrl + "?action=setlastsync&username=" + _username + "&pcr-id=" + _pcrid + "&contact=true&rollup=" + rollup;
+            // The username is URL-encoded in the query string.
+            string url = _gsyncUrl + "?action=setlastsync&username=" + Uri.EscapeDataString(_username) + "&pcr-id=" + _pcrid + "&contact=true&rollup=" + rollup;
             HttpWebRequest updateRequest = (HttpWebRequest)HttpWebRequest.Create(url);
             // Clearing the proxy sends the request directly, without the system proxy.
             updateRequest.Proxy = null;
@@ -606,8 +613,8 @@ namespace PCRGoogle
                 work.Rel = "http://schemas.google.com/g/2005#work";
                 con.Phonenumbers.Add(work);
             }
-            // This uses the group just created when no group link was supplied, and otherwise the
-            // stored link. It relies on SyncContacts setting _pcrGroupId before this is called.
+            // SyncContacts sets _pcrGroupId to the stored link, or to the group it just created,
+            // before this is called.
             if (_pcrGroupId == "")
             {
                 grp.HRef = _pcrGroup.Id;
@@ -662,13 +669,12 @@ namespace PCRGoogle
             string jsonData;
             // The initial flag asks the server for the full contact list the first time the group
             // is created.
-            string url = _gsyncUrl + "?action=retrievecontacts&initial=" + initial + "&&pcr-id=" + _pcrid + "&username=" + _username + "&rollup=" + rollup;
+            string url = _gsyncUrl + "?action=retrievecontacts&initial=" + initial + "&&pcr-id=" + _pcrid + "&username=" + Uri.EscapeDataString(_username) + "&rollup=" + rollup;
             using (WebClient client = new WebClient())
             {
                 var output = client.DownloadData(url);
-                // The body is decoded as ASCII, so non-ASCII characters are lost before the JSON
-                // is parsed.
-                jsonData = Encoding.ASCII.GetString(output);
+                // The body is decoded as UTF-8 before the JSON is parsed.
+                jsonData = Encoding.UTF8.GetString(output);
             }
             jsonData = jsonData.Replace("\r\n", "");
             // Every field arrives as a string. Later code expects the keys candidateId,
@@ -740,9 +746,9 @@ namespace PCRGoogle
 
         private void SaveContactGroupLink()
         {
-            // The new group's id is sent as a raw query value, so the server receives the link
-            // that later syncs pass in as groupLink.
-            string url = _gsyncUrl + "?action=savecontactlink&username=" + _username + "&pcr-id=" + _pcrid + "&contactLink=" + _pcrGroup.Id + "&rollup=" + _rollup;
+            // The new group's id is URL-encoded, so the server receives the link that later syncs
+            // pass in as groupLink.
+            string url = _gsyncUrl + "?action=savecontactlink&username=" + Uri.EscapeDataString(_username) + "&pcr-id=" + _pcrid + "&contactLink=" + Uri.EscapeDataString(_pcrGroup.Id) + "&rollup=" + _rollup;
             HttpWebRequest updateRequest = (HttpWebRequest)HttpWebRequest.Create(url);
             updateRequest.Proxy = null;
             updateRequest.Method = "GET";

@@ -90,7 +90,7 @@ namespace PCRGoogle.Tests
         [Fact]
         public void FirstCalendarSyncCreatesTheCalendarAndCarriesEventsBothWays()
         {
-            StartServer(new JObject(new JProperty("events", new JArray(ServerEvent("1", "", "Interview", DateTime.UtcNow.AddDays(-1))))));
+            StartServer(new JObject(new JProperty("events", new JArray(ServerEvent("1", "", "Café interview", DateTime.UtcNow.AddDays(-1))))));
             var calendar = NewCalendar();
             Assert.True(calendar.SyncEvents("", DateTime.Today, "America/New_York", "Cleveland", "Synced"));
 
@@ -100,7 +100,8 @@ namespace PCRGoogle.Tests
             Assert.Equal(calendar.GetCalendarUrl(), "http://www.google.com/calendar/feeds/" + link + "/private/full");
             var service = calendar.GetCalendarService();
             var inGoogle = service.Query(new EventQuery(calendar.GetCalendarUrl()) { StartTime = DateTime.Today }).Entries.Single();
-            Assert.Equal("Interview", inGoogle.Title.Text);
+            Assert.Equal("Café interview", inGoogle.Title.Text);
+            Assert.Equal("accepted", inGoogle.Participants.Single().Attendee_Status.Value);
             Assert.Equal("1", Property(inGoogle.ExtensionElements, "pcrid"));
             Assert.Equal(Reminder.ReminderMethod.email, inGoogle.Reminders[0].Method);
             Assert.Equal(inGoogle.Id.AbsoluteUri, (string)Alice["events"][0]["googleId"]);
@@ -119,6 +120,16 @@ namespace PCRGoogle.Tests
             Assert.Equal(2, Alice["events"].Count());
         }
 
+        [Fact]
+        public void AFailedPushToGoogleIsReportedAndNotMarkedSynced()
+        {
+            var unreadable = ServerEvent("1", "", "Interview", DateTime.UtcNow);
+            unreadable["startDate"] = "soon";
+            StartServer(new JObject(new JProperty("events", new JArray(unreadable))));
+            Assert.False(NewCalendar().SyncEvents("", DateTime.Today, "", "", ""));
+            Assert.Null(Alice["lastEventSync"]);
+        }
+
         [Theory]
         [InlineData(true)]
         [InlineData(false)]
@@ -132,9 +143,19 @@ namespace PCRGoogle.Tests
             entry.Times.Add(new When(DateTime.Today.AddDays(2).AddHours(9), DateTime.Today.AddDays(2).AddHours(10)));
             entry.ExtensionElements.Add(new ExtendedProperty("7", "pcrid"));
             entry = calendar.GetCalendarService().Insert(new Uri(calendar.GetCalendarUrl()), entry);
+            for (int i = 0; i < 2; i++)
+            {
+                var copy = new EventEntry();
+                copy.Times.Add(new When(DateTime.Today.AddDays(2), DateTime.Today.AddDays(2).AddHours(1)));
+                copy.ExtensionElements.Add(new ExtendedProperty("8", "pcrid"));
+                calendar.GetCalendarService().Insert(new Uri(calendar.GetCalendarUrl()), copy);
+            }
+            var offline = new Calendar(Login, PcrId, "http://127.0.0.1:1");
+            offline.SetAuthToken(token);
+            Assert.False(offline.SyncEvents(link, DateTime.Today, "", "", ""));
             var serverChange = googleNewer ? DateTime.UtcNow.AddHours(-1) : DateTime.UtcNow.AddHours(1);
             StartServer(new JObject(new JProperty("calendarId", link), new JProperty("lastEventSync", "2000-01-01T00:00:00"),
-                new JProperty("events", new JArray(ServerEvent("7", entry.Id.AbsoluteUri, "Server title", serverChange)))));
+                new JProperty("events", new JArray(ServerEvent("7", entry.Id.AbsoluteUri, "Server title", serverChange), ServerEvent("9", "", "New on server", serverChange)))));
 
             Assert.True(NewCalendar().SyncEvents(link, DateTime.Today, "", "", ""));
             string expected = googleNewer ? "Google title" : "Server title";
@@ -145,14 +166,18 @@ namespace PCRGoogle.Tests
         [Fact]
         public void FirstContactSyncCreatesTheGroupAndCarriesContactsBothWays()
         {
-            StartServer(new JObject(new JProperty("candidates", new JArray(Candidate("11", "", "Ann", DateTime.UtcNow.AddDays(-1))))));
-            Assert.True(NewContacts().SyncContacts("", null, "R1", "R1"));
+            var personal = new Contact();
+            personal.Name.GivenName = "Personal";
+            Request.Insert(new Uri(Contacts), personal);
+            StartServer(new JObject(new JProperty("candidates", new JArray(Candidate("11", "", "Zoë", DateTime.UtcNow.AddDays(-1))))));
+            Assert.True(NewContacts().SyncContacts(null, null, "R1", "R1"));
+            Assert.Single(Alice["candidates"]);
 
             var groups = Request.GetGroups().Entries.ToList();
             var group = groups.Single(g => g.Title == "PCRecruiter db");
             Assert.Equal(group.Id, (string)Alice["contactLinks"]["R1"]);
             var ann = Request.Get<Contact>(new ContactsQuery(Contacts) { Group = group.Id }).Entries.Single();
-            Assert.Equal("Ann", ann.Name.GivenName);
+            Assert.Equal("Zoë", ann.Name.GivenName);
             Assert.Equal(new[] { group.Id, groups.Single(g => g.Title == "System Group: My Contacts").Id }, ann.GroupMembership.Select(m => m.HRef));
             Assert.Equal("11", ann.ExtendedProperties.Single(p => p.Name == "pcr").Value);
             Assert.Equal("R1", ann.ExtendedProperties.Single(p => p.Name == "rollup").Value);
@@ -186,9 +211,16 @@ namespace PCRGoogle.Tests
             contact.ExtendedProperties.Add(new ExtendedProperty("11", "pcr"));
             contact.ExtendedProperties.Add(new ExtendedProperty("R1", "rollup"));
             contact = Request.Insert(new Uri(Contacts), contact);
+            for (int i = 0; i < 2; i++)
+            {
+                var placeholder = new Contact();
+                placeholder.GroupMembership.Add(new GroupMembership { HRef = group.Id });
+                placeholder.ExtendedProperties.Add(new ExtendedProperty("abcd", "pcr"));
+                Request.Insert(new Uri(Contacts), placeholder);
+            }
             var server = Candidate("11", contact.Id, "Server", googleNewer ? DateTime.UtcNow.AddHours(-1) : DateTime.UtcNow.AddHours(1));
             server["phone"] = "216-555-0199";
-            StartServer(new JObject(new JProperty("lastContactSync", new JObject(new JProperty("R1", "2000-01-01T00:00:00"))), new JProperty("candidates", new JArray(server))));
+            StartServer(new JObject(new JProperty("lastContactSync", new JObject(new JProperty("R1", "2000-01-01T00:00:00"))), new JProperty("candidates", new JArray(server, Candidate("12", "", "New", DateTime.UtcNow)))));
 
             Assert.True(NewContacts().SyncContacts(group.Id, null, "R1", "R1"));
             var inGoogle = Request.Retrieve<Contact>(new Uri(contact.Id));
@@ -198,7 +230,7 @@ namespace PCRGoogle.Tests
             Assert.Equal(expected, inGoogle.Name.GivenName);
             Assert.Equal(expected.ToLowerInvariant() + "@example.com", inGoogle.Emails[0].Address);
             Assert.Equal(googleNewer ? "216-555-0101" : "216-555-0199", (string)onServer["phone"]);
-            Assert.Equal(!googleNewer, inGoogle.Phonenumbers.Any(p => p.Value == "216-555-0199"));
+            Assert.Equal(new[] { googleNewer ? "216-555-0101" : "216-555-0199" }, inGoogle.Phonenumbers.Select(p => p.Value));
         }
     }
 }

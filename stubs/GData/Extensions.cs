@@ -36,7 +36,7 @@ namespace Google.GData.Extensions
             public string Value { get; set; }
         }
 
-        public AttendeeStatus Attendee_Status { get; set; } = new AttendeeStatus();
+        public AttendeeStatus Attendee_Status { get; set; }
         public string Email { get; set; }
         public string ValueString { get; set; }
     }
