@@ -31,13 +31,13 @@ Public Class Date2_NET
             Return m_date
         End Get
         Set(ByVal value As Object)
+            Dim wasNotSet As Boolean
             On Error GoTo L1
             ' Values of any other type leave the date unchanged.
             Select Case TypeName(value)
                 Case "String"
                     Dim i As Integer
                     Dim j As Integer
-                    Dim wasNotSet As Boolean
                     If OutlookUtils.SystemLocale = 0 Then
                         OutlookUtils.SetDateLocale()
                         wasNotSet = True
@@ -74,7 +74,7 @@ Public Class Date2_NET
                         m_date = VB6.Format(value, "yyyy/mm/dd hh:nn:ss")
                     End If
                     ' The thread locale is only put back when this call set it, and SystemLocale
-                    ' is cleared so the next call reads it again.
+                    ' is cleared so the next call reads it again; a failed conversion does the same.
                     If wasNotSet Then
                         SetThreadLocale(OutlookUtils.SystemLocale)
                         OutlookUtils.SystemLocale = 0
@@ -90,6 +90,10 @@ Public Class Date2_NET
 L1:
             ' Any conversion error gives OLE date 0, which is midnight on 30 Dec 1899.
             m_date = Date.FromOADate(0)
+            If wasNotSet Then
+                SetThreadLocale(OutlookUtils.SystemLocale)
+                OutlookUtils.SystemLocale = 0
+            End If
         End Set
     End Property
     Public ReadOnly Property ToString_Renamed() As String
@@ -181,14 +185,14 @@ L1:
         End Set
     End Property
     ''' <summary>
-    ''' Month is set before day so a clamped day is then overwritten. A time part left at -1 stays
-    ''' unchanged.
+    ''' The year is set first, so 29 February stays in a leap year, and month before day so a
+    ''' clamped day is then overwritten. A time part left at -1 stays unchanged.
     ''' </summary>
     Public Sub SetDateParts(ByRef mm As Integer, ByRef dd As Integer, ByRef yyyy As Integer, _
     Optional ByRef hh As Integer = -1, Optional ByRef nn As Integer = -1, Optional ByRef ss As Integer = -1)
+        Me.yyyy = yyyy
         Me.mm = mm
         Me.dd = dd
-        Me.yyyy = yyyy
         If hh <> -1 Then Me.hh = hh
         If nn <> -1 Then Me.nn = nn
         If ss <> -1 Then Me.ss = ss

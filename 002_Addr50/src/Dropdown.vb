@@ -10,11 +10,11 @@ Public Class Dropdown
     Public pagecount As Integer
     ''' <summary>
     ''' Receives the chosen row's Tag, an XML fragment holding coid and company_name or joid and
-    ''' job_title. It stays unset on Cancel or when the grid is empty.
+    ''' job_title. It stays unset on Cancel or when no row is selected.
     ''' </summary>
     Public selecteditem As String
     Private Sub Button1_Click(sender As Object, e As EventArgs) Handles Button1.Click
-        If DG1.RowCount > 0 Then
+        If DG1.SelectedRows.Count > 0 Then
             ' MultiSelect is off, so at most one row can be selected.
             selecteditem = DG1.SelectedRows(0).Tag
         End If

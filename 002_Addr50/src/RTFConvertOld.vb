@@ -9,7 +9,7 @@ Class RTFConvertOld
 		' Errors are skipped; if reading fails the result stays Nothing.
 		On Error Resume Next
 		
-		RTF1.Text = rtftext
+		RTF1.Rtf = rtftext
 		ConvertRTF = RTF1.Text
 		
 	End Function

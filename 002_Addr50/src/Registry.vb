@@ -87,7 +87,7 @@ Module Registry
         If rc <> ERROR_SUCCESS Then GoTo GetKeyError
         ' KeyValSize now holds the byte count actually written. For "abc" stored with its
         ' terminator it is 4; char 4 is a null, so 3 chars are kept.
-        If Asc(Mid(tmpVal, KeyValSize, 1)) = 0 Then
+        If KeyValSize > 0 AndAlso Asc(Mid(tmpVal, KeyValSize, 1)) = 0 Then
             '* Win95 adds null terminated string.
             tmpVal = Left(tmpVal, KeyValSize - 1)
             '* Null found, chop it off.
@@ -104,6 +104,7 @@ Module Registry
             Case REG_DWORD
                 ' A DWORD is stored low byte first, so walking from the last byte to the first
                 ' puts the most significant byte first in the hex text.
+                KeyVal = ""
                 For i = Len(tmpVal) To 1 Step -1
                     KeyVal = KeyVal & Right("0" & Hex(Asc(Mid(tmpVal, i, 1))), 2)
                     '* Build value char by char.
@@ -161,7 +162,7 @@ Errorhandler:
     ''' Creates the key if it is missing. When SubKeyRef is "&lt;CREATE&gt;" only the key is made
     ''' and no value is written.
     ''' </summary>
-    Public Function SetKeyValue(ByRef KeyRoot As Integer, ByRef KeyName As String, ByRef SubKeyRef As String, ByRef KeyVal As String) As Boolean
+    Public Function SetKeyValue(ByRef KeyRoot As Integer, ByRef KeyName As String, ByRef SubKeyRef As String, ByVal KeyVal As String) As Boolean
         '* Creates the Key "KeyRoot\KeyName\SubKeyRef", and pops KeyVal into place.
         Dim rc As Integer
         Dim hKey As Integer
@@ -174,7 +175,7 @@ Errorhandler:
         If rc <> ERROR_SUCCESS Then GoTo SetKeyError
 
         If SubKeyRef <> "<CREATE>" Then
-            ' KeyVal is ByRef, so the caller's string comes back with this trailing null char.
+            ' KeyVal is ByVal, so the caller's string does not get this trailing null char.
             KeyVal = KeyVal & vbNullChar
             '* Null-terminate the string
             cKeyValLen = Len(KeyVal)

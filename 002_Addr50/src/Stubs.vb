@@ -142,6 +142,8 @@ Module Stubs
             Exit Function
         End If
 L1:
+        ' A second connection that failed to open is dropped, so the next call tries again.
+        If Err.Number <> 0 Then DB_ = Nothing
         DB = DBc
 
     End Function

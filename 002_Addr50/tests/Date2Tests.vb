@@ -37,6 +37,7 @@ Public Class Date2Tests
         Assert.Equal(#1/2/2003#, d.ToDate)
         d.ToDate = "not a date"
         Assert.Equal(#12/30/1899#, d.ToDate)
+        Assert.Equal(0, OutlookUtils.SystemLocale)
     End Sub
 
     <Fact>
@@ -48,5 +49,8 @@ Public Class Date2Tests
         Assert.Equal(#2/29/2004 8:09:10 AM#, d.ToDate)
         d.SetDateParts(3, 31, 2005, 23)
         Assert.Equal(#3/31/2005 11:09:10 PM#, d.ToDate)
+        Dim leap As New Date2_NET
+        leap.SetDateParts(2, 29, 2024)
+        Assert.Equal(#2/29/2024#, leap.ToDate)
     End Sub
 End Class

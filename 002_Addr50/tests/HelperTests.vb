@@ -1,9 +1,9 @@
 Imports System.IO
 Public Class HelperTests
     Private Const Root As String = "Software\Addr50Tests"
+    Private ReadOnly folder As String = Path.Combine(Path.GetTempPath(), "addr50-registry-" & Process.GetCurrentProcess().Id)
 
     Public Sub New()
-        Dim folder = Path.Combine(Path.GetTempPath(), "addr50-registry-" & Process.GetCurrentProcess().Id)
         Environment.SetEnvironmentVariable("ADVAPI32_ROOT", folder)
     End Sub
 
@@ -19,13 +19,15 @@ Public Class HelperTests
         Assert.Equal("42", val)
         For Each n In {1000, 1280}
             Assert.True(SetKeyValueLong(HKEY_CURRENT_USER, Root, "Count", n))
-            val = ""
             Assert.True(GetKeyValue(HKEY_CURRENT_USER, Root, "Count", val))
             Assert.Equal(CStr(n), val)
         Next
         Assert.True(SetKeyValue(HKEY_CURRENT_USER, Root, "Dessert", "Crème brûlée"))
         Assert.True(GetKeyValue(HKEY_CURRENT_USER, Root, "Dessert", val))
         Assert.Equal("Crème brûlée", val)
+        File.WriteAllBytes(Path.Combine(folder, "HKEY_CURRENT_USER", "Software", "Addr50Tests", "Empty"), {1, 0, 0, 0})
+        Assert.True(GetKeyValue(HKEY_CURRENT_USER, Root, "Empty", val))
+        Assert.Equal("", val)
         Assert.True(DeleteKeyValue(HKEY_CURRENT_USER, Root, "Name"))
         Assert.False(GetKeyValue(HKEY_CURRENT_USER, Root, "Name", val))
         Assert.Null(val)
@@ -57,6 +59,9 @@ Public Class HelperTests
         sqldata = 1
         Assert.Same(DBc, DB()) ' DBc is still closed
         DBc.Open()
+        DBc_ConnectionString = "Data Source=" & Path.Combine(file, "missing", "x.db")
+        Assert.Same(DBc, DB()) ' the second connection fails to open
+        DBc_ConnectionString = "Data Source=" & file
         Dim second = DB()
         Assert.NotSame(DBc, second)
         Assert.Equal(1, second.State)

@@ -11,6 +11,7 @@ Public Class TextTests
         Using old As New RTFConvertOld
             Assert.Equal("", old.RTF1.Text)
             Assert.Equal("abc", old.ConvertRTF("abc"))
+            Assert.Equal("Hello World", old.ConvertRTF("{\rtf1\ansi Hello \b World\b0\par}").TrimEnd())
         End Using
     End Sub
 

@@ -6,16 +6,22 @@ Public Class RegistryKeyHelper
     ''' </summary>
     Public Sub RegisterCustomURLschemePermissions()
         'this code changes chrome and edge to always allow our custom URL protocol handlers to open
-        If Val(openkey("SOFTWARE\Policies\Google\Chrome", "ExternalProtocolDialogShowAlwaysOpenCheckbox")) < 1 Then _
-        createkey("SOFTWARE\Policies\Google\Chrome", True).SetValue("ExternalProtocolDialogShowAlwaysOpenCheckbox", 1, RegistryValueKind.DWord)
+        If Val(openkey("SOFTWARE\Policies\Google\Chrome", "ExternalProtocolDialogShowAlwaysOpenCheckbox")) < 1 Then
+            Using key = createkey("SOFTWARE\Policies\Google\Chrome", True)
+                key.SetValue("ExternalProtocolDialogShowAlwaysOpenCheckbox", 1, RegistryValueKind.DWord)
+            End Using
+        End If
 
-        If Val(openkey("SOFTWARE\Policies\Microsoft\Edge", "ExternalProtocolDialogShowAlwaysOpenCheckbox")) < 1 Then _
-        createkey("SOFTWARE\Policies\Microsoft\Edge", True).SetValue("ExternalProtocolDialogShowAlwaysOpenCheckbox", 1, RegistryValueKind.DWord)
+        If Val(openkey("SOFTWARE\Policies\Microsoft\Edge", "ExternalProtocolDialogShowAlwaysOpenCheckbox")) < 1 Then
+            Using key = createkey("SOFTWARE\Policies\Microsoft\Edge", True)
+                key.SetValue("ExternalProtocolDialogShowAlwaysOpenCheckbox", 1, RegistryValueKind.DWord)
+            End Using
+        End If
     End Sub
 
     ''' <summary>
     ''' Returns a writable LocalMachine key, creating it if absent; writing there needs an elevated
-    ''' process.
+    ''' process. The caller closes it.
     ''' </summary>
     Private Function createkey(keyname As String, writeable As Boolean) As RegistryKey
         Dim Result As RegistryKey
@@ -31,7 +37,9 @@ Public Class RegistryKeyHelper
     Private Function openkey(keyname As String, value As String)
         Dim REgs = My.Computer.Registry.LocalMachine.OpenSubKey(keyname, False)
         If Not REgs Is Nothing Then
-            Return REgs.GetValue(value)
+            Using REgs
+                Return REgs.GetValue(value)
+            End Using
         End If
         Return Nothing
     End Function
