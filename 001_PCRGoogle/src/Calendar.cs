@@ -489,7 +489,8 @@ namespace PCRGoogle
                         // Participants are always cleared and then rebuilt from the PCR attendees.
                         // If attendees is null, the event ends up with none. A changed list alone
                         // sets isUpdated.
-                        string oldParticipants = string.Join("\n", existing.Participants.Select(p => p.ValueString + "|" + p.Email + "|" + p.Attendee_Status?.Value));
+                        Func<string> participants = () => string.Join("\n", existing.Participants.Select(p => p.ValueString + "|" + p.Email + "|" + p.Attendee_Status?.Value));
+                        string oldParticipants = participants();
                         existing.Participants.Clear();
                         if (pcrevent.attendees != null)
                         {
@@ -504,7 +505,7 @@ namespace PCRGoogle
                                 existing.Participants.Add(w);
                             }
                         }
-                        isUpdated |= oldParticipants != string.Join("\n", existing.Participants.Select(p => p.ValueString + "|" + p.Email + "|" + p.Attendee_Status?.Value));
+                        isUpdated |= oldParticipants != participants();
 
                         if (isUpdated)
                         {
