@@ -519,8 +519,8 @@ namespace PCRGoogle
                             contactChanged = true;
                         }
                     }
-                    // Each phone found above replaces Google's phones of the same type; phones of other
-                    // types stay.
+                    // Each phone found above replaces Google's phones of the same type; phones of
+                    // other types stay.
                     foreach (PhoneNumber ph in googleContact.Phonenumbers.Where(p => foundPhones.Any(f => f.Rel == p.Rel)).ToList())
                     {
                         googleContact.Phonenumbers.Remove(ph);
