@@ -12,12 +12,12 @@ Public Class Secure1
         Label2.Text = s_URL
     End Sub
 
-    Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnNotAllow.Click
+    Private Sub btnNotAllow_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnNotAllow.Click
         s_approved = False
         Me.Close()
     End Sub
 
-    Private Sub Button2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnAllow.Click
+    Private Sub btnAllow_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnAllow.Click
         s_approved = True
         Me.Close()
     End Sub
