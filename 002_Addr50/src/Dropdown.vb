@@ -193,8 +193,8 @@ Public Class Dropdown
         Load_Page(1)
     End Sub
     Private Sub TextBox1_KeyDown(sender As Object, e As KeyEventArgs) Handles TextBox1.KeyDown
-        ' Key code 13 is Enter, which runs the search.
-        If e.KeyCode = 13 Then
+        ' Enter runs the search.
+        If e.KeyCode = Keys.Enter Then
             Button5_Click(sender, e)
         End If
     End Sub

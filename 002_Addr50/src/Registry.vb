@@ -180,7 +180,7 @@ Errorhandler:
             '* Null-terminate the string
             cKeyValLen = Len(KeyVal)
             '* Measure length AFTER the terminating null char has been added
-            lKeyValType = 1
+            lKeyValType = REG_SZ
             '* Set the Key Value Type
             rc = RegSetValueEx(hKey, SubKeyRef, 0, lKeyValType, KeyVal, cKeyValLen)
             '* Handle errors
@@ -220,7 +220,7 @@ SetKeyError:
         If SubKeyRef <> "<CREATE>" Then
             cKeyValLen = 4
             '* Size of a DWORD value
-            lKeyValType = 4
+            lKeyValType = REG_DWORD
             '* Set the Key Value Type
             rc = RegSetValueExLong(hKey, SubKeyRef, 0, lKeyValType, KeyVal, cKeyValLen)
             '* Handle errors
@@ -303,7 +303,7 @@ SetKeyError:
                 rc = RegEnumKey(hKey, i, lpName, cchName)
 
                 ' Any nonzero code ends the list, including running out of items.
-                If rc <> 0 Then Exit Do
+                If rc <> ERROR_SUCCESS Then Exit Do
 
                 i = i + 1
 
@@ -328,7 +328,7 @@ SetKeyError:
         Dim tmp As Integer
         Dim hNewKey As Integer
 
-        If RegCreateKeyEx(hKey, KeyName, 0, 0, 0, 0, 0, hNewKey, tmp) = 0 Then
+        If RegCreateKeyEx(hKey, KeyName, 0, 0, 0, 0, 0, hNewKey, tmp) = ERROR_SUCCESS Then
             CreateKey = (tmp = REG_OPENED_EXISTING_KEY)
             RegCloseKey(hNewKey)
         Else
