@@ -69,7 +69,7 @@ Module Stubs
     ''' <summary>
     ''' Shared counter for every THROTTLE_LOWEST caller.
     ''' </summary>
-    Private l As Integer
+    Private lowestThrottleCalls As Integer
 
     Sub Loop_Throttle(Optional ByRef typ As THROTTLE_ENUM = THROTTLE_ENUM.THROTTLE_LOW, Optional ByRef wdtrefresh As Boolean = False)
         ' Controls looping to prevent CPU from going to 100%
@@ -77,11 +77,11 @@ Module Stubs
             ' Yields and pumps messages only on every 10th call. It exits early, so wdtrefresh is
             ' ignored at this level.
             Case THROTTLE_ENUM.THROTTLE_LOWEST
-                l = l + 1
-                If l Mod 10 = 0 Then
+                lowestThrottleCalls = lowestThrottleCalls + 1
+                If lowestThrottleCalls Mod 10 = 0 Then
                     System.Windows.Forms.Application.DoEvents()
                     Thread.Sleep(0)
-                    l = 0
+                    lowestThrottleCalls = 0
                     Exit Sub
                 End If
                 Exit Sub
