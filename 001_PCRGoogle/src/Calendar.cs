@@ -107,7 +107,7 @@ namespace PCRGoogle
         {
             // This swaps a one-time AuthSub token for a session token and keeps it for later
             // service calls.
-            _token = Google.GData.Client.AuthSubUtil.exchangeForSessionToken(token, null).ToString();
+            _token = Google.GData.Client.AuthSubUtil.exchangeForSessionToken(token, null);
             return _token;
         }
 
@@ -129,7 +129,7 @@ namespace PCRGoogle
                     // With no calendar linked, a new one is created and its id is saved back to
                     // PCR. The PCR fetch is then asked for the initial full event set.
                     CreatePCRCalendar(timezone, location, calDescription);
-                    SaveCalendarGroupLink();
+                    SaveCalendarId();
                     skipGoogleCheck = true;
                 }
 
@@ -235,7 +235,7 @@ namespace PCRGoogle
 
                 return true;
             }
-            catch(Exception ex) {
+            catch {
                 return false;
             }
         }
@@ -269,16 +269,16 @@ namespace PCRGoogle
             // because later token changes are not applied.
             if (_calendarService == null)
             {
-                GAuthSubRequestFactory oauthFactory = new GAuthSubRequestFactory("cl", APPNAME);
-                oauthFactory.Token = _token;
-                _calendarService = new CalendarService(oauthFactory.ApplicationName);
-                _calendarService.RequestFactory = oauthFactory;
+                GAuthSubRequestFactory authSubFactory = new GAuthSubRequestFactory("cl", APPNAME);
+                authSubFactory.Token = _token;
+                _calendarService = new CalendarService(authSubFactory.ApplicationName);
+                _calendarService.RequestFactory = authSubFactory;
             }
 
             return _calendarService;
         }
 
-        private void SaveCalendarGroupLink()
+        private void SaveCalendarId()
         {
             // The username, calendar id and date are URL-encoded; the date is in the invariant
             // culture's format.
@@ -299,7 +299,7 @@ namespace PCRGoogle
 
 
         /// <summary>
-        /// Retrevie the events on the calendar.
+        /// Retrieve the events on the calendar.
         /// </summary>
         /// <returns>A list of Google event objects</returns>
         private EventFeed RetrieveGoogleEvents(DateTime minimumChangeDate)
@@ -352,7 +352,6 @@ namespace PCRGoogle
                     xml += "</event>";
                 }
                 xml += "</root>";
-                var url = _gsyncUrl;
                 var parameters = new NameValueCollection();
                 parameters["action"] = "savegoogleid";
                 parameters["username"] = _username;
@@ -360,8 +359,7 @@ namespace PCRGoogle
                 parameters["xml"] = xml;
                 using (var client = new WebClient())
                 {
-                    var webresponse = client.UploadValues(url, "POST", parameters);
-                    var webresponsestring = System.Text.Encoding.Default.GetString(webresponse);
+                    client.UploadValues(_gsyncUrl, "POST", parameters);
                 }
             }
 
@@ -401,7 +399,6 @@ namespace PCRGoogle
                         if (existing.Times.Count > 0)
                         {
                             ExtensionCollection<When> times = existing.Times;
-                            DateTime olddate = times[0].StartTime;
                             // Only the first When entry is compared and replaced. Other time
                             // ranges on the event are left as they are.
                             if (!times[0].StartTime.Equals(google.Times[0].StartTime))
@@ -539,7 +536,6 @@ namespace PCRGoogle
                     xml += GenerateEventXml(gevent);
                 }
                 xml += "</update_events></sync_request>";
-                var url = _gsyncUrl;
                 var parameters = new NameValueCollection();
                 parameters["action"] = "dosyncfromgoogle";
                 parameters["username"] = _username;
@@ -547,12 +543,11 @@ namespace PCRGoogle
                 parameters["xml"] = xml;
                 using (var client = new WebClient())
                 {
-                    var webresponse = client.UploadValues(url, "POST", parameters);
-                    var webresponsestring = System.Text.Encoding.Default.GetString(webresponse);
+                    client.UploadValues(_gsyncUrl, "POST", parameters);
                 }
 
             }
-            catch (Exception ex)
+            catch
             {
 
             }
@@ -625,7 +620,7 @@ namespace PCRGoogle
                 }
                 sb.Append("</attendees></event>");
             }
-            catch (Exception ex)
+            catch
             {
 
             }

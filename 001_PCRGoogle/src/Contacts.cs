@@ -73,7 +73,7 @@ namespace PCRGoogle
         {
             // This trades a one-time AuthSub token for a session token, which later requests
             // reuse.
-            _token = AuthSubUtil.exchangeForSessionToken(token, null).ToString();
+            _token = AuthSubUtil.exchangeForSessionToken(token, null);
             return _token;
         }
 
@@ -176,7 +176,6 @@ namespace PCRGoogle
         private bool SyncContactsToPCR(string rollupCode)  
         {
             string xml = "<sync_request><new_contacts>";
-            bool xmlChanged = false;
             foreach (Contact con in GoogleNewContacts)
             {
                 xml += GenerateContactXml(con);
@@ -189,14 +188,12 @@ namespace PCRGoogle
                 {
                     if (prop.Name == "rollup" && prop.Value == rollupCode)
                     {
-                        xmlChanged = true;
                         xml += GenerateContactXml(contact);
                         break;
                     }
                 }
             }
             xml += "</update_contacts></sync_request>";
-            string baseUrl = _gsyncUrl;
             using (WebClient client = new WebClient())
             {
                 NameValueCollection nvc = new NameValueCollection();
@@ -205,9 +202,7 @@ namespace PCRGoogle
                 nvc["pcr-id"] = _pcrid;
                 nvc["xml"] = xml;
                 nvc["rollup"] = _selectedRollup;
-                byte[] result = client.UploadValues(baseUrl, "POST", nvc);
-                var responseString = Encoding.Default.GetString(result);
-                client.Dispose();
+                client.UploadValues(_gsyncUrl, "POST", nvc);
             }
             return true;
         }
@@ -362,17 +357,15 @@ namespace PCRGoogle
                     xmlString += "<candidateid>" + XmlText(pcrContact["candidateId"]) + "</candidateid><googleid>" + XmlText(pcrContact["googleLink"]) + "</googleid></contact>";
                 }
                 xmlString += "</root>";
-                string savegoogleUrl = _gsyncUrl;
                 NameValueCollection nvc = new NameValueCollection();
                 nvc["action"] = "savegooglecontactid";
                 nvc["username"] = _username;
                 nvc["pcr-id"] = _pcrid;
                 nvc["xml"] = xmlString;
                 nvc["rollup"] = rollupCode;
-                using (WebClient client2 = new WebClient())
+                using (WebClient client = new WebClient())
                 {
-                    byte[] result2 = client2.UploadValues(savegoogleUrl, "POST", nvc);
-                    var responseString = Encoding.Default.GetString(result2);
+                    client.UploadValues(_gsyncUrl, "POST", nvc);
                 }
                 // After new contacts are inserted, queued updates are applied in the same pass.
             }
@@ -689,7 +682,6 @@ namespace PCRGoogle
             RequestSettings settings = new RequestSettings(APPNAME, _token);
             settings.AutoPaging = true;
             ContactsRequest cr = new ContactsRequest(settings);
-            Feed<Contact> f;
 
             ContactsQuery query = new ContactsQuery(ContactsQuery.CreateContactsUri("default"));
             // The query is limited to the sync group.
@@ -698,17 +690,16 @@ namespace PCRGoogle
             {
                 query.StartDate = minimumChangeDate.Value;
             }
-            f = cr.Get<Contact>(query);
-            return f;
+            return cr.Get<Contact>(query);
         }
 
         private ContactsService GetContactService()
         {
             if (_contactService == null)
             {
-                GAuthSubRequestFactory f = new GAuthSubRequestFactory("cl", APPNAME);
+                GAuthSubRequestFactory authSubFactory = new GAuthSubRequestFactory("cl", APPNAME);
                 _contactService = new ContactsService(APPNAME);
-                _contactService.RequestFactory = f;
+                _contactService.RequestFactory = authSubFactory;
             }
 
             return _contactService;
@@ -719,8 +710,8 @@ namespace PCRGoogle
             RequestSettings settings = new RequestSettings(APPNAME, _token);
             settings.AutoPaging = true;
             ContactsRequest cr = new ContactsRequest(settings);
-            Feed<Google.Contacts.Group> f2 = cr.GetGroups();
-            foreach (Google.Contacts.Group g in f2.Entries)
+            Feed<Google.Contacts.Group> groups = cr.GetGroups();
+            foreach (Google.Contacts.Group g in groups.Entries)
             {
                 // The system group is found by its exact title. If no group matches, _myContacts
                 // keeps its previous value.
@@ -740,8 +731,7 @@ namespace PCRGoogle
             Google.Contacts.Group newGroup = new Google.Contacts.Group();
             // The group name includes the database part of the login, which may be null.
             newGroup.Title = "PCRecruiter " + _dbname;
-            Google.Contacts.Group entry = cr.Insert<Google.Contacts.Group>(new Uri(baseUri), newGroup);
-            _pcrGroup = entry;
+            _pcrGroup = cr.Insert<Google.Contacts.Group>(new Uri(baseUri), newGroup);
         }
 
         private void SaveContactGroupLink()
